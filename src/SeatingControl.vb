@@ -722,7 +722,7 @@ Public Class SeatingControl
     End Sub
 
     Private Sub AddValidationPopupControl()
-        Dim popup As HtmlGenericControl = HtmlGenerator.GenerateValidationPopup()
+        Dim popup As HtmlTable = HtmlGenerator.GenerateValidationPopup()
         Me.Controls.Add(popup)
     End Sub
 

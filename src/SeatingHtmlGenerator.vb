@@ -4,7 +4,7 @@ Imports ASPWebControls = System.Web.UI.WebControls
 Imports SystemWebUiWebControls = System.Web.UI.WebControls
 Imports System.Math
 Imports System.Web.Script.Serialization
-Imports SeatingData = garraVo
+Imports SeatingData = braraTor.visSeatingData
 
 Public Class SeatingHtmlGenerator
 
