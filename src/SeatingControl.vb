@@ -583,6 +583,7 @@ Public Class SeatingControl
     ''' categories it zeroes. The generator must exist before any Add* step uses it.
     ''' </summary>
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
         Dim thread = System.Threading.Thread.CurrentThread
         Dim theprevcurrentculture = thread.CurrentCulture
         thread.CurrentCulture = CultureInfo.InvariantCulture

@@ -129,20 +129,22 @@ Public Class SeatingHtmlGenerator
         For rowCounter As Integer = Area.Rows.Count - 1 To 0 Step -1
             Dim aRow As New HtmlTableRow
             Dim cell As New HtmlTableCell()
-            If Area.Rows(rowCounter).PhysicalName = String.Empty Then
-                'does not contain a row label, but needs to take up the right amount of space
+            'this is code that is precomputed
+            Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
+            Dim rowHeigth As Double = Math.Round(CType(Area, SeatingData.AreaWithSize).Height / Area.RowCount, 4)
+            Dim TopPosition As Double = Area.Top + rowCounter * rowHeigth
+            Dim BottomPosition As Double = TopPosition + rowHeigth
 
-                'this is code that is precomputed
-                Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
-                Dim rowHeigth As Double = Math.Round(CType(Area, SeatingData.AreaWithSize).Height / Area.RowCount, 4)
-                Dim TopPosition As Double = Area.Top + rowCounter * rowHeigth
-                Dim BottomPosition As Double = TopPosition + rowHeigth
-
-                ' This is the same clipping test as in GenerateArea, so an unlabelled row cut off
-                ' below BoundaryTop gets no row here either.
-                If TopPosition < theatre.BoundaryTop AndAlso BottomPosition <= theatre.BoundaryTop Then
+            ' This is the same clipping test as in GenerateArea, so a row cut off below
+            ' BoundaryTop gets no row here either, and one that crosses it is shortened alike.
+            If TopPosition < theatre.BoundaryTop Then
+                If BottomPosition <= theatre.BoundaryTop Then
                     Continue For
                 End If
+                aRow.Style("height") = Math.Round(GetImageSizeForArea(Area) * (BottomPosition - theatre.BoundaryTop) / rowHeigth, 4) & "px"
+            End If
+            If Area.Rows(rowCounter).PhysicalName = String.Empty Then
+                'does not contain a row label, but needs to take up the right amount of space
                 cell.InnerHtml = "&nbsp;"
             Else
                 cell.Style("background-color") = "white"
@@ -177,7 +179,7 @@ Public Class SeatingHtmlGenerator
             screenImage.Style("position") = "absolute"
             Dim ScreenStart As Decimal = theater.ScreenStart
             Dim ScreenWidth As Decimal = theater.ScreenWidth
-            screenImage.Style("left") = Math.Round(CType(((theater.BoundaryRight - ScreenStart - ScreenWidth) / 100 * TheatreSize.Width), Decimal), 2) & "px"
+            screenImage.Style("left") = Math.Round(CType(((theater.BoundaryRight - ScreenStart - ScreenWidth) / (theater.BoundaryRight - theater.BoundaryLeft) * TheatreSize.Width), Decimal), 2) & "px"
         Else
             screenContainer.Style("width") = ControlWidth.ToString
             screenImage.Style("width") = "100%"

@@ -102,7 +102,7 @@ Public Class SeatingControlTests
         ' Row A lies below BoundaryTop, row B crosses it, and column 1 crosses BoundaryLeft.
         Dim clipped As AreaWithSize = MakeArea(Of AreaWithSize)(2, category, "AAAA", ".AAA", "AAAA")
         clipped.Left = 7 : clipped.Top = 7 : clipped.Width = 16 : clipped.Height = 6
-        clipped.Rows(0).PhysicalName = String.Empty
+        clipped.Rows(1).PhysicalName = String.Empty
         theatre.Areas.Add(small)
         theatre.Areas.Add(clipped)
         control.SeatDataModel = theatre
@@ -118,8 +118,8 @@ Public Class SeatingControlTests
     Public Sub LayoutTheatreSizesAndPlacesScreenAreasRowsAndLabels()
         Dim html As String = PageHost.Render(AddressOf LayoutTheatre)
         ' Size 28 would make the theatre 4 * 28 * 80 / 8 = 1120 px wide for the smallest seats,
-        ' so 24 is taken: 960 x 720 px.
-        Assert.Contains("<div class=""Seating-Screen"" style=""width:960px;""><img src=""img/SeatScreen.png"" style=""width:50%;position:absolute;left:192px;"" />", html)
+        ' so 24 is taken: 960 x 720 px. The screen stands 90 - 70 = 20 of the bounded 80 from the right.
+        Assert.Contains("<div class=""Seating-Screen"" style=""width:960px;""><img src=""img/SeatScreen.png"" style=""width:50%;position:absolute;left:240px;"" />", html)
         Assert.Contains("<div class=""Seating-Container"" style=""width:1026px;height:720px;""><div class=""Seating-RowLabelContainer Seating-RowLabelContainer-Left"">", html)
         Assert.Contains("<div class=""Seating-Theatre"" style=""width:960px;height:720px;"" data-originalsize=""720""><table id=""Seating_1""", html)
         Assert.Contains("style=""left:77.5%;top:82.2222%;width:10%;height:6.6667%;table-layout:fixed;""", html)
@@ -132,8 +132,10 @@ Public Class SeatingControlTests
         Assert.Equal(2, Regex.Matches(area2, "<tr").Count)
         Assert.Contains("<tr style=""height:14px;"">", area2)
         Assert.Contains("<td style=""width:7px;""></td>", area2)
-        ' Each label column holds a table per area, area 2's without its unlabelled row A.
+        ' Each label column holds a table per area; area 2's drops row A and cuts its unlabelled B like the seats.
         Assert.Equal(2, Regex.Matches(html, "<td style=""background-color:white;"">C</td>").Count)
+        Assert.Equal(2, Regex.Matches(html, "<td style=""background-color:white;"">A</td>").Count)
+        Assert.Equal(2, Regex.Matches(html, "<tr style=""height:14px;""><td>&nbsp;</td>").Count)
         Assert.Equal(4, Regex.Matches(html, "<table style=""position:absolute;top:").Count)
         Assert.True(html.IndexOf("Seating-RowLabelContainer-Left") < html.IndexOf("Seating-Theatre") AndAlso
                     html.IndexOf("Seating-Theatre") < html.IndexOf("Seating-RowLabelContainer-Right"))
