@@ -1,7 +1,6 @@
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 Imports ASPWebControls = System.Web.UI.WebControls
-Imports SystemWebUiWebControls = System.Web.UI.WebControls
 Imports System.Math
 Imports System.Web.Script.Serialization
 Imports SeatingData = braraTor.visSeatingData
