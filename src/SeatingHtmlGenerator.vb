@@ -344,22 +344,22 @@ Public Class SeatingHtmlGenerator
                         'held for precomputing
                         Dim area_ As SeatingData.AreaWithSize = CType(Area, SeatingData.AreaWithSize)
                         Dim theater As SeatingData.TheatreWithBounds = SeatDataModel
-                        Dim seatWidthBase As Double = Math.Round(area_.Width / CType(area_, SeatingData.Area).ColumnCount, 4)
-                        Dim LeftPosition As Double = CType(area_, SeatingData.Area).Left + columnsIndex * seatWidthBase
-                        Dim RightPosition As Double = CType(LeftPosition + seatWidthBase, Double)
+                        Dim seatWidthBase As Double = Math.Round(area_.Width / area_.ColumnCount, 4)
+                        Dim LeftPosition As Double = area_.Left + columnsIndex * seatWidthBase
+                        Dim RightPosition As Double = LeftPosition + seatWidthBase
                         ' Cells for empty positions that stick out past a side bound are narrowed,
                         ' or given zero width when they lie wholly outside. Example: image size 28
                         ' and column width 4 put a position at 8 to 12, so with BoundaryLeft 10
                         ' its cell is 28 * 2 / 4 = 14 px wide.
                         If LeftPosition < theater.BoundaryLeft Then
-                            If RightPosition <= Convert.ToDouble(theater.BoundaryLeft) Then
+                            If RightPosition <= theater.BoundaryLeft Then
                                 seatWidth = 0
                             Else
                                 seatWidth = Math.Round(imageSize * (RightPosition - theater.BoundaryLeft) / seatWidthBase, 4)
                             End If
                             cell.Style("width") = seatWidth & "px"
                         ElseIf RightPosition > theater.BoundaryRight Then
-                            If LeftPosition >= Convert.ToDouble(theater.BoundaryRight) Then
+                            If LeftPosition >= theater.BoundaryRight Then
                                 seatWidth = 0
                             Else
                                 seatWidth = Math.Round(imageSize * (theater.BoundaryRight - LeftPosition) / seatWidthBase, 4)
@@ -539,7 +539,7 @@ Public Class SeatingHtmlGenerator
         ' "available" and ImageFormat "png" give "img/28/standard_sofa_left_available.png".
         ' ImageStore needs its trailing separator, and ImageFormat is given without the dot. An
         ' empty name drops the underscore.
-        Return DirectCast(ImageStore & imageSize & "/" & imageCode & imageSource & (If(String.IsNullOrWhiteSpace(imageName), "", "_" & imageName)) & "." & ImageFormat, String)
+        Return ImageStore & imageSize & "/" & imageCode & imageSource & If(String.IsNullOrWhiteSpace(imageName), "", "_" & imageName) & "." & ImageFormat
     End Function
 
     Private Function SeatInPartiallySoldSofa(ByVal Seat As SeatingData.Seat) As Boolean
@@ -682,14 +682,14 @@ Public Class SeatingHtmlGenerator
         ' The parts that stick out past either side bound are trimmed, and the result is given as
         ' a percentage of the bounded width. Example: Left 5, Width 30 and bounds 10 to 90 give 25
         ' / 80 * 100 = 31.25.
-        If CType(Area, SeatingData.Area).Left < theather.BoundaryLeft Then
-            Width -= theather.BoundaryLeft - CType(Area, SeatingData.Area).Left
+        If Area.Left < theather.BoundaryLeft Then
+            Width -= theather.BoundaryLeft - Area.Left
         End If
 
-        If CType(Area, SeatingData.Area).Left + Area.Width > theather.BoundaryRight Then
-            Width -= (CType(Area, SeatingData.Area).Left + Area.Width) - theather.BoundaryRight
+        If Area.Left + Area.Width > theather.BoundaryRight Then
+            Width -= (Area.Left + Area.Width) - theather.BoundaryRight
         End If
-        Return Math.Round(Width / CType((theather.BoundaryRight - theather.BoundaryLeft), Double) * 100, 4)
+        Return Math.Round(Width / (theather.BoundaryRight - theather.BoundaryLeft) * 100, 4)
     End Function
 
     Private Function GetAreaHeight(ByVal Area As SeatingData.AreaWithSize) As Double
@@ -698,10 +698,10 @@ Public Class SeatingHtmlGenerator
 
         ' Only the bottom is trimmed, because the visible range is BoundaryTop to 100. Example:
         ' Top 5, Height 30 and BoundaryTop 10 give 25 / 90 * 100 = 27.7778.
-        If CType(Area, SeatingData.Area).Top < theatre.BoundaryTop Then
-            Height -= theatre.BoundaryTop - CType(Area, SeatingData.Area).Top
+        If Area.Top < theatre.BoundaryTop Then
+            Height -= theatre.BoundaryTop - Area.Top
         End If
-        Return Math.Round(Height / CType((100 - theatre.BoundaryTop), Double) * 100, 4)
+        Return Math.Round(Height / (100 - theatre.BoundaryTop) * 100, 4)
     End Function
 
 #Region "Method ----> SeatingHtmlGenerator.CalculateTheatreSize()"
@@ -721,8 +721,8 @@ Public Class SeatingHtmlGenerator
         ' Example: the smallest area has 20 columns and width 40, the image size is 28 and the
         ' bounds run 10 to 90, so the width is 20 * 28 * 80 / 40 = 1120 px. With 10 rows, height
         ' 30 and BoundaryTop 10, the height is 10 * 28 * 90 / 30 = 840 px.
-        xdimension = (CType(areaWithSmallestSeats, SeatingData.Area).ColumnCount * imageSize * (SeatDataModel1.BoundaryRight - SeatDataModel1.BoundaryLeft)) / areaWithSmallestSeats.Width
-        ydimension = (CType(areaWithSmallestSeats, SeatingData.Area).RowCount * imageSize * (100 - SeatDataModel1.BoundaryTop)) / areaWithSmallestSeats.Height
+        xdimension = (areaWithSmallestSeats.ColumnCount * imageSize * (SeatDataModel1.BoundaryRight - SeatDataModel1.BoundaryLeft)) / areaWithSmallestSeats.Width
+        ydimension = (areaWithSmallestSeats.RowCount * imageSize * (100 - SeatDataModel1.BoundaryTop)) / areaWithSmallestSeats.Height
 
         Return New Size(Math.Round(xdimension, 4), Math.Round(ydimension, 4))
     End Function
