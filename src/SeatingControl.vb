@@ -585,7 +585,7 @@ Public Class SeatingControl
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         MyBase.OnPreRender(e)
         Dim thread = System.Threading.Thread.CurrentThread
-        Dim theprevcurrentculture = thread.CurrentCulture
+        Dim previousCulture = thread.CurrentCulture
         thread.CurrentCulture = CultureInfo.InvariantCulture
         Try
             InitDataModel()
@@ -594,7 +594,7 @@ Public Class SeatingControl
             AddValidationPopupControl()
             InjectJsonToPage()
         Finally
-            thread.CurrentCulture = theprevcurrentculture
+            thread.CurrentCulture = previousCulture
         End Try
 
     End Sub
@@ -607,17 +607,17 @@ Public Class SeatingControl
     ''' </summary>
     Private Sub InitDataModel()
 
-        For Each Ac In SeatDataModel.AreaCategories.Values
-            Dim isallocatedseatingtot As Boolean = True
-            For Each ArVal In Ac.Areas
-                If ArVal.IsAllocatedSeating = False Then
-                    isallocatedseatingtot = False
+        For Each category In SeatDataModel.AreaCategories.Values
+            Dim allAreasAllocated As Boolean = True
+            For Each area In category.Areas
+                If area.IsAllocatedSeating = False Then
+                    allAreasAllocated = False
                     Exit For
                 End If
 
             Next
-            If isallocatedseatingtot = False Then
-                Ac.SeatsToAllocate = 0
+            If allAreasAllocated = False Then
+                category.SeatsToAllocate = 0
             End If
 
         Next

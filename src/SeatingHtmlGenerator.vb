@@ -130,9 +130,9 @@ Public Class SeatingHtmlGenerator
             Dim cell As New HtmlTableCell()
             'this is code that is precomputed
             Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
-            Dim rowHeigth As Double = Math.Round(CType(Area, SeatingData.AreaWithSize).Height / Area.RowCount, 4)
-            Dim TopPosition As Double = Area.Top + rowCounter * rowHeigth
-            Dim BottomPosition As Double = TopPosition + rowHeigth
+            Dim rowHeight As Double = Math.Round(CType(Area, SeatingData.AreaWithSize).Height / Area.RowCount, 4)
+            Dim TopPosition As Double = Area.Top + rowCounter * rowHeight
+            Dim BottomPosition As Double = TopPosition + rowHeight
 
             ' This is the same clipping test as in GenerateArea, so a row cut off below
             ' BoundaryTop gets no row here either, and one that crosses it is shortened alike.
@@ -140,7 +140,7 @@ Public Class SeatingHtmlGenerator
                 If BottomPosition <= theatre.BoundaryTop Then
                     Continue For
                 End If
-                aRow.Style("height") = Math.Round(GetImageSizeForArea(Area) * (BottomPosition - theatre.BoundaryTop) / rowHeigth, 4) & "px"
+                aRow.Style("height") = Math.Round(GetImageSizeForArea(Area) * (BottomPosition - theatre.BoundaryTop) / rowHeight, 4) & "px"
             End If
             If Area.Rows(rowCounter).PhysicalName = String.Empty Then
                 'does not contain a row label, but needs to take up the right amount of space
@@ -296,7 +296,7 @@ Public Class SeatingHtmlGenerator
         ' matches the bottom-up Top coordinate.
         For rowIndex As Integer = Area.RowCount - 1 To 0 Step -1
             Dim row As New HtmlTableRow
-            Dim rowHeigth As Double = imageSize
+            Dim rowHeight As Double = imageSize
             If IsLayoutData Then
                 'precomputed code:
                 Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
@@ -311,8 +311,8 @@ Public Class SeatingHtmlGenerator
                     If BottomPosition <= theatre.BoundaryTop Then
                         Continue For
                     Else
-                        rowHeigth = Math.Round(imageSize * (BottomPosition - theatre.BoundaryTop) / rowHeightBase, 4)
-                        row.Style("height") = rowHeigth & "px"
+                        rowHeight = Math.Round(imageSize * (BottomPosition - theatre.BoundaryTop) / rowHeightBase, 4)
+                        row.Style("height") = rowHeight & "px"
                     End If
                 End If
             End If
@@ -458,8 +458,7 @@ Public Class SeatingHtmlGenerator
     Private Function GetSeatImageSource(ByVal Seat As SeatingData.Seat) As String
         Dim seatStyle As SeatingData.SeatStyle
         Dim imageSource As String, imageSize As String, imageCode As String, imageName As String = String.Empty
-        Dim _size As Integer = GetImageSizeForArea(Seat.Area)
-        imageSize = _size.ToString()
+        imageSize = GetImageSizeForArea(Seat.Area).ToString()
 
         ' Areas that are not allocated seating, or that allocate no seats while placeholder status
         ' is hidden, draw every seat as unavailable.
@@ -676,20 +675,20 @@ Public Class SeatingHtmlGenerator
     End Function
 
     Private Function GetAreaWidth(ByVal Area As SeatingData.AreaWithSize) As Double
-        Dim theather As SeatingData.TheatreWithBounds = SeatDataModel
+        Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
         Dim Width As Double = Area.Width
 
         ' The parts that stick out past either side bound are trimmed, and the result is given as
         ' a percentage of the bounded width. Example: Left 5, Width 30 and bounds 10 to 90 give 25
         ' / 80 * 100 = 31.25.
-        If Area.Left < theather.BoundaryLeft Then
-            Width -= theather.BoundaryLeft - Area.Left
+        If Area.Left < theatre.BoundaryLeft Then
+            Width -= theatre.BoundaryLeft - Area.Left
         End If
 
-        If Area.Left + Area.Width > theather.BoundaryRight Then
-            Width -= (Area.Left + Area.Width) - theather.BoundaryRight
+        If Area.Left + Area.Width > theatre.BoundaryRight Then
+            Width -= (Area.Left + Area.Width) - theatre.BoundaryRight
         End If
-        Return Math.Round(Width / (theather.BoundaryRight - theather.BoundaryLeft) * 100, 4)
+        Return Math.Round(Width / (theatre.BoundaryRight - theatre.BoundaryLeft) * 100, 4)
     End Function
 
     Private Function GetAreaHeight(ByVal Area As SeatingData.AreaWithSize) As Double
@@ -712,7 +711,7 @@ Public Class SeatingHtmlGenerator
     ''' <returns>The theatre size</returns>
 #End Region '"Method ----> SeatingHtmlGenerator.CalculateTheatreSize()"
     Private Function CalculateTheatreSize() As Size
-        Dim SeatDataModel1 As SeatingData.TheatreWithBounds = SeatDataModel
+        Dim theatre As SeatingData.TheatreWithBounds = SeatDataModel
         Dim xdimension As Double, ydimension As Double
         ' This needs layout data, because every area and the model are cast to their sized types
         ' and throw otherwise. An empty area list gives Nothing here.
@@ -721,8 +720,8 @@ Public Class SeatingHtmlGenerator
         ' Example: the smallest area has 20 columns and width 40, the image size is 28 and the
         ' bounds run 10 to 90, so the width is 20 * 28 * 80 / 40 = 1120 px. With 10 rows, height
         ' 30 and BoundaryTop 10, the height is 10 * 28 * 90 / 30 = 840 px.
-        xdimension = (areaWithSmallestSeats.ColumnCount * imageSize * (SeatDataModel1.BoundaryRight - SeatDataModel1.BoundaryLeft)) / areaWithSmallestSeats.Width
-        ydimension = (areaWithSmallestSeats.RowCount * imageSize * (100 - SeatDataModel1.BoundaryTop)) / areaWithSmallestSeats.Height
+        xdimension = (areaWithSmallestSeats.ColumnCount * imageSize * (theatre.BoundaryRight - theatre.BoundaryLeft)) / areaWithSmallestSeats.Width
+        ydimension = (areaWithSmallestSeats.RowCount * imageSize * (100 - theatre.BoundaryTop)) / areaWithSmallestSeats.Height
 
         Return New Size(Math.Round(xdimension, 4), Math.Round(ydimension, 4))
     End Function
